@@ -56,11 +56,17 @@ Public Class MainFormTests
         Assert.Contains("ホットキー登録(F7)に失敗しました。", log)
         Assert.Contains("Cのホットキーを登録(F8, Control)しました。", log)
 
-        ' C took the ID 2 that B failed to register.
+        ' C took the ID 2 that B failed to register; its key brings the window to the front.
         Dim text As TextBox = Rows(mainForm)(2).Controls.OfType(Of TextBox).Single()
         text.Text = "12"
         text.Select(0, 0)
-        mainForm.SendHotKey(2)
+        Using other As New Form
+            other.Show()
+            other.Activate()
+            Assert.True(WaitFor(Function() Form.ActiveForm Is other))
+            mainForm.SendHotKey(2)
+            Assert.Same(mainForm, Form.ActiveForm)
+        End Using
         Assert.False(mainForm.PassedOn)
         Assert.Equal(2, text.SelectionLength)
         mainForm.SendHotKey(3)
