@@ -1,7 +1,5 @@
-Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
-Imports System.Text
 Imports System.Threading
 
 ''' <summary>
@@ -83,7 +81,7 @@ Public Class CClient
             mSocket = Nothing
         End SyncLock
         If (socket IsNot Nothing) Then
-            CloseSocket(socket)
+            CLineSocket.Close(socket)
         End If
     End Sub
 #End Region
@@ -97,24 +95,14 @@ Public Class CClient
         If (socket Is Nothing) Then
             Throw New InvalidOperationException("サーバーに接続していません")
         End If
-        socket.Send(Encoding.UTF8.GetBytes(message & vbCrLf))
+        socket.Send(CLineSocket.ToLine(message))
     End Sub
 #End Region
 
 #Region "スレッド"
     Private Sub ReceiveLoop(ByVal socket As Socket)
         ' Nothing may escape a thread of its own: that would end the program.
-        Try
-            Using reader As New StreamReader(New NetworkStream(socket, False), Encoding.UTF8)
-                Dim line As String = reader.ReadLine()
-                Do While (line IsNot Nothing)
-                    RaiseEvent ReceivedData(Me, New NetworkDataEventArgs(New CNetworkData(line)))
-                    line = reader.ReadLine()
-                Loop
-            End Using
-        Catch ex As Exception
-            ' The link broke, or Close closed the socket.
-        End Try
+        CLineSocket.ReadLines(socket, Sub(e) RaiseEvent ReceivedData(Me, e))
         ' Only the socket still in use reports a loss; one that Close took raises nothing.
         Dim lost As Boolean
         SyncLock mLock
@@ -126,16 +114,8 @@ Public Class CClient
                 RaiseEvent Disconnected(Me, EventArgs.Empty)
             Catch ex As Exception
             End Try
-            CloseSocket(socket)
+            CLineSocket.Close(socket)
         End If
-    End Sub
-
-    Private Shared Sub CloseSocket(ByVal socket As Socket)
-        Try
-            socket.Shutdown(SocketShutdown.Both)
-        Catch ex As Exception
-        End Try
-        socket.Close()
     End Sub
 #End Region
 End Class

@@ -1,7 +1,5 @@
-Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
-Imports System.Text
 Imports System.Threading
 
 ''' <summary>
@@ -89,7 +87,7 @@ Public Class CServer
             mClients.Clear()
         End SyncLock
         For Each client As Socket In clients
-            CloseSocket(client)
+            CLineSocket.Close(client)
         Next
         If (listener IsNot Nothing) Then
             listener.Close()
@@ -103,7 +101,7 @@ Public Class CServer
     ''' Writes the message as one line to every client. A client whose send fails is dropped.
     ''' </summary>
     Public Sub SendMessageToAllClients(ByVal message As String)
-        Dim bytes As Byte() = Encoding.UTF8.GetBytes(message & vbCrLf)
+        Dim bytes As Byte() = CLineSocket.ToLine(message)
         Dim clients As Socket()
         SyncLock mLock
             clients = mClients.ToArray
@@ -147,17 +145,7 @@ Public Class CServer
     End Sub
 
     Private Sub ReceiveLoop(ByVal client As Socket)
-        Try
-            Using reader As New StreamReader(New NetworkStream(client, False), Encoding.UTF8)
-                Dim line As String = reader.ReadLine()
-                Do While (line IsNot Nothing)
-                    RaiseEvent ReceivedData(Me, New NetworkDataEventArgs(New CNetworkData(line)))
-                    line = reader.ReadLine()
-                Loop
-            End Using
-        Catch ex As Exception
-            ' The link broke, or Close closed the socket.
-        End Try
+        CLineSocket.ReadLines(client, Sub(e) RaiseEvent ReceivedData(Me, e))
         DropClient(client)
     End Sub
 
@@ -176,7 +164,7 @@ Public Class CServer
             Catch ex As Exception
                 ' It may run on a receive thread, where nothing may escape.
             End Try
-            CloseSocket(client)
+            CLineSocket.Close(client)
         End If
     End Sub
 
@@ -184,14 +172,6 @@ Public Class CServer
         Dim thread As New Thread(start)
         thread.IsBackground = True
         thread.Start()
-    End Sub
-
-    Private Shared Sub CloseSocket(ByVal socket As Socket)
-        Try
-            socket.Shutdown(SocketShutdown.Both)
-        Catch ex As Exception
-        End Try
-        socket.Close()
     End Sub
 #End Region
 End Class
