@@ -308,7 +308,8 @@ Public Class CDataNetworkThread
                 '-----------------------------------------
                 '  データを送信キューから送信します 
                 '-----------------------------------------
-                Do While mSendDataQueue.Count > 0
+                ' While neither side is up the queue is kept, and sent once one is.
+                Do While mSendDataQueue.Count > 0 AndAlso (mServer.IsBound OrElse mClient.IsConnected)
                     '----------------------
                     '送信キューからオブジェクトを取り出し
                     '----------------------

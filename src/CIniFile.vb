@@ -258,9 +258,12 @@ Public Class CIniFile
         Dim rd As String = GetINIString(sectionName, keyName, defaultValue.ToString)
 
         ' Only the first character is checked, ignoring case, so "-1", "yes" and "True" all read
-        ' as True. An empty value reads as False.
+        ' as True; "O" reads as True for "On" and "OK", but not for "Off". An empty value reads as
+        ' False.
         Select Case UCase(Left(rd, 1))
-            Case "T", "Y", "O", "G", "1", "-"
+            Case "O"
+                Return (UCase(Left(rd, 2)) <> "OF")
+            Case "T", "Y", "G", "1", "-"
                 Return True
             Case Else
                 Return False
@@ -276,7 +279,7 @@ Public Class CIniFile
     ''' <param name="defaultValue">[in] デフォルト値</param>
     ''' <returns>キーフォルダパス</returns>
     Public Function GetINIFolderPath_Old(ByVal sectionName As String, ByVal keyName As String, ByVal defaultValue As String, Optional ByVal makeFolder As Boolean = True, Optional ByVal buffSize As Integer = 256) As String
-        Dim inData As String = GetINIString(sectionName, keyName, defaultValue)
+        Dim inData As String = GetINIString(sectionName, keyName, defaultValue, buffSize)
 
         If inData = "" Then
             Return ""
@@ -308,18 +311,15 @@ Public Class CIniFile
                                      ByVal defaultValue As String, Optional ByVal makeFolder As Boolean = True,
                                      Optional ByVal buffSize As Integer = 256) As String
 
-        Dim inData As String = GetINIString(sectionName, keyName, defaultValue)
+        Dim inData As String = GetINIString(sectionName, keyName, defaultValue, buffSize)
 
 
         If inData = "" Then
             Return ""
         Else
-            ' The trailing "\" makes Uri treat the application folder as a directory. Without it,
-            ' "data" under "C:\App" would resolve to "C:\data" instead of "C:\App\data". An
-            ' absolute value replaces the base entirely.
-            Dim dir As New System.Uri(My.Application.Info.DirectoryPath & "\")
-
-            Dim path As String = (New System.Uri(dir, inData)).LocalPath
+            ' A relative value is taken from the application folder, so "data" under "C:\App" is
+            ' "C:\App\data". An absolute value replaces the base entirely.
+            Dim path As String = System.IO.Path.GetFullPath(System.IO.Path.Combine(My.Application.Info.DirectoryPath, inData))
 
 
             If makeFolder Then
@@ -343,15 +343,14 @@ Public Class CIniFile
     ''' <param name="buffSize">[in] (optional)</param>
     ''' <returns>キーフォルダパス</returns>
     Public Function GetINIFilePath(ByVal sectionName As String, ByVal keyName As String, ByVal defaultValue As String, Optional ByVal createDirectory As Boolean = True, Optional ByVal buffSize As Integer = 256) As String
-        Dim inData As String = GetINIString(sectionName, keyName, defaultValue)
+        Dim inData As String = GetINIString(sectionName, keyName, defaultValue, buffSize)
 
         If inData = "" Then
             Return ""
         Else
-            Dim appFolder As New System.Uri(My.Application.Info.DirectoryPath & "\")
             ' Resolved the same way as GetINIFolderPath. Only the parent folder is ever created,
             ' never the file itself.
-            Dim dataPath = (New System.Uri(appFolder, inData)).LocalPath
+            Dim dataPath = Path.GetFullPath(Path.Combine(My.Application.Info.DirectoryPath, inData))
             Dim dataPathDir = Path.GetDirectoryName(dataPath)
 
             ' フォルダーがなければ作成します

@@ -79,6 +79,8 @@ Public MustInherit Class CThreadBase
         Try
             If Not Me.mThread Is Nothing Then
                 If Me.mThread.IsAlive Then
+                    ' A Stop that the running thread has not yet seen is taken back.
+                    Me.mStopFlag = False
                     Return True
                 Else
                     Me.mThread = Nothing

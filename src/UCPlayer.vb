@@ -107,7 +107,7 @@ Public Class UCPlayer
                 ' Data.
                 RaiseEventSendButtonClick()
                 ActionFocus()
-                e.SuppressKeyPress = False
+                e.SuppressKeyPress = True
         End Select
     End Sub
 End Class

@@ -47,7 +47,7 @@ Public Class IniTests
     <Fact>
     Public Sub IniFileReadsTypedValues()
         Dim iniPath As String = Path.Combine(Path.GetTempPath(), "typed.ini")
-        File.WriteAllLines(iniPath, {"[Values]", "Number = 12px", "Overflow=3000000000", "Yes=yes", "No=0", "Long=abcdef",
+        File.WriteAllLines(iniPath, {"[Values]", "Number = 12px", "Overflow=3000000000", "Yes=yes", "No=0", "On=On", "Off=Off", "Long=abcdef",
                                      "Argb=-16776961", "Hex=&H0000FF", "Hex0x=0x00FF00", "Rgb=64,128,255", "Name=Red", "Bad=nocolour",
                                      "File=sub\data.txt"})
         Dim iniFile As New CIniFile(iniPath)
@@ -57,6 +57,8 @@ Public Class IniTests
         Assert.Equal(7, iniFile.GetINIValue("NoSuchSection", "Number", 7))
         Assert.True(iniFile.GetINIValue("Values", "Yes", False))
         Assert.False(iniFile.GetINIValue("Values", "No", True))
+        Assert.True(iniFile.GetINIValue("Values", "On", False))
+        Assert.False(iniFile.GetINIValue("Values", "Off", True))
         Assert.Equal("abc", iniFile.GetINIValue("Values", "Long", "", 4))
 
         Assert.Equal(Color.Blue.ToArgb(), iniFile.GetINIColor("Values", "Argb", Color.Black).ToArgb())

@@ -90,6 +90,26 @@ Public Class NetworkTests
     End Sub
 
     <Fact>
+    Public Sub Text_QueuedWhileNotConnected_IsSentOnceConnected()
+        Dim client As Station = Start(False)
+        client.Thread.EnqueueSendData("queued")
+        ' A pass with no server up has run after the text was queued.
+        Assert.True(WaitFor(Function() client.Errors.Count > 0), "ClientError")
+        Dim server As Station = Start(True)
+        Assert.True(WaitFor(Function() server.From("queued").Count = 1, 20000), "queued text")
+    End Sub
+
+    <Fact>
+    Public Sub Start_RightAfterStop_KeepsTheThreadRunning()
+        Dim server As Station = Start(True)
+        server.Thread.Stop()
+        server.Thread.Start()
+        Threading.Thread.Sleep(500)
+        Assert.True(server.Thread.IsRunning)
+        Assert.True(server.Thread.Server.IsBound)
+    End Sub
+
+    <Fact>
     Public Sub Client_WithNoServer_RaisesAndCountsClientError()
         Dim client As Station = Start(False)
         Assert.True(WaitFor(Function() client.Errors.Count > 0), "ClientError")
