@@ -330,7 +330,7 @@ Public Class frmMain
 	Private Sub mDataNetworkThread_DataSent(ByVal sender As Object, ByVal e As DataNetwork.NetworkDataEventArgs) Handles mDataNetworkThread.DataSent
 		' The polling message, which CreateData("Polling", "", "") would produce, is not shown or
 		' logged.
-		If e.NetworkData.Data = "Polling,," Then
+		If e.NetworkData.Data = CNetworkData.SENDDATA_POLLING Then
 		Else
 			ChangeMessageAndAddLog("(送信)" & e.NetworkData.Data)
 		End If
