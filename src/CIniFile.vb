@@ -123,12 +123,12 @@ Public Class CIniFile
         Dim lpReturnedString As StringBuilder = New StringBuilder()
         lpReturnedString.Capacity = buffSize
 
-        Dim returnValue As Integer = GetPrivateProfileString(sectionName,
-                                                             keyName,
-                                                             defaultValue,
-                                                             lpReturnedString,
-                                                             lpReturnedString.Capacity,
-                                                             mData.strINIFilePath)
+        GetPrivateProfileString(sectionName,
+                                keyName,
+                                defaultValue,
+                                lpReturnedString,
+                                lpReturnedString.Capacity,
+                                mData.strINIFilePath)
 
         ' When the key or file is missing, the API copies defaultValue into the buffer, so the
         ' default comes back as the result.

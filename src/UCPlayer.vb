@@ -85,8 +85,7 @@ Public Class UCPlayer
     ''' </summary>
     ''' <remarks></remarks>
     Private Sub RaiseEventSendButtonClick()
-        Dim e As New EventArgs
-        OnSendButtonClick(e)
+        OnSendButtonClick(New EventArgs)
     End Sub
 
     Public Sub ActionFocus()

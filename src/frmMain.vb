@@ -87,7 +87,7 @@ Public Class frmMain
 				AddHandler .SendButtonClick, AddressOf PlayerControl_SendButtonClick
 			End With
 			pnlMain.Controls.Add(player)
-			player.Anchor = CType(AnchorStyles.Left Or AnchorStyles.Top Or AnchorStyles.Right, AnchorStyles)
+			player.Anchor = AnchorStyles.Left Or AnchorStyles.Top Or AnchorStyles.Right
 			mPlayerControlList.Add(player)
 
 			' ホットキーとプレイヤーの照合
@@ -185,8 +185,7 @@ Public Class frmMain
 			Return
 		End If
 
-		Dim s As String = String.Format("[{0}] {1}", Date.Now.ToString("yyyy/MM/dd HH:mm:ss"), message)
-		slblMessage.Text = s
+		slblMessage.Text = String.Format("[{0}] {1}", Date.Now.ToString("yyyy/MM/dd HH:mm:ss"), message)
 	End Sub
 
 	Private Sub ChangeNetworkStatus()
