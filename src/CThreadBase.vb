@@ -124,25 +124,25 @@ Public MustInherit Class CThreadBase
         ' Events are raised on the worker thread, so form handlers must marshal to the UI thread.
         RaiseEvent ThreadStarted(Me, New EventArgs())
         RaiseEvent ThreadLog(Me, New MessageEventArgs( _
-            String.Format("スレッドを開始しました。")))
+            "スレッドを開始しました。"))
         Try
             Me.Action()
         Catch ex_abort As ThreadAbortException
             RaiseEvent ThreadLog(Me, New MessageEventArgs( _
-                String.Format("ThreadAbortExceptionによりスレッドを終了します。")))
+                "ThreadAbortExceptionによりスレッドを終了します。"))
             ' Without this call the abort would be raised again after this Catch block, so the
             ' thread ends quietly instead.
             Thread.ResetAbort()
         Catch ex_socket As SocketException
             RaiseEvent ThreadLog(Me, New MessageEventArgs( _
-                String.Format("SocketExceptionによりスレッドを終了します。")))
+                "SocketExceptionによりスレッドを終了します。"))
         Catch ex As Exception
             RaiseEvent ThreadError(Me, New MessageEventArgs( _
                 String.Format("スレッドでエラーが発生しました。{0}", ex.Message)))
         Finally
             RaiseEvent ThreadStopped(Me, New EventArgs())
             RaiseEvent ThreadLog(Me, New MessageEventArgs( _
-                String.Format("スレッドを終了しました。")))
+                "スレッドを終了しました。"))
         End Try
     End Sub
 
